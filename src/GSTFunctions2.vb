@@ -434,7 +434,7 @@ Public Class GSTFunctions2
                     For Each l_KeyCookie In l_Cookies
                         ' Each cookie is scoped to the API URL's host so that GetCookieHeader for
                         ' that URL includes it.
-                        l_CookieContainer.Add(New Cookie(l_KeyCookie.ToString, p_Cookiesdict.Item(l_KeyCookie).ToString) With {.Domain = l_Uri.Host})
+                        l_CookieContainer.Add(New System.Net.Cookie(l_KeyCookie.ToString, p_Cookiesdict.Item(l_KeyCookie).ToString) With {.Domain = l_Uri.Host})
                     Next
                 End With
             End If
@@ -529,7 +529,7 @@ Public Class GSTFunctions2
                 l_Cookies = p_Cookiesdict.Keys
                 With p_Cookiesdict.Items
                     For Each l_KeyCookie In l_Cookies
-                        l_CookieContainer.Add(New Cookie(l_KeyCookie.ToString, p_Cookiesdict.Item(l_KeyCookie).ToString) With {.Domain = l_Uri.Host})
+                        l_CookieContainer.Add(New System.Net.Cookie(l_KeyCookie.ToString, p_Cookiesdict.Item(l_KeyCookie).ToString) With {.Domain = l_Uri.Host})
                     Next
                 End With
             End If
@@ -617,7 +617,7 @@ Public Class GSTFunctions2
                 l_Cookies = p_Cookiesdict.Keys
                 With p_Cookiesdict.Items
                     For Each l_KeyCookie In l_Cookies
-                        l_CookieContainer.Add(New Cookie(l_KeyCookie.ToString, p_Cookiesdict.Item(l_KeyCookie).ToString) With {.Domain = l_Uri.Host})
+                        l_CookieContainer.Add(New System.Net.Cookie(l_KeyCookie.ToString, p_Cookiesdict.Item(l_KeyCookie).ToString) With {.Domain = l_Uri.Host})
                     Next
                 End With
             End If

@@ -757,7 +757,7 @@ Public Class GSTFunctions3
                     Dim keys = p_Cookiesdict.Keys
                     Dim values = p_Cookiesdict.Items
                     For Each key In keys
-                        l_Cookies.Add(New Cookie(key.ToString(), p_Cookiesdict.Item(key).ToString()) With {.Domain = l_uri.Host})
+                        l_Cookies.Add(New System.Net.Cookie(key.ToString(), p_Cookiesdict.Item(key).ToString()) With {.Domain = l_uri.Host})
                     Next
                 End If
                 Call CreateLogFile("Calling PAN turnover API" & vbCrLf)
@@ -1045,7 +1045,7 @@ Public Class GSTFunctions3
                     Dim keys = p_Cookiesdict.Keys
                     Dim values = p_Cookiesdict.Items
                     For Each key In keys
-                        l_Cookies.Add(New Cookie(key.ToString(), p_Cookiesdict.Item(key).ToString()) With {.Domain = l_uri.Host})
+                        l_Cookies.Add(New System.Net.Cookie(key.ToString(), p_Cookiesdict.Item(key).ToString()) With {.Domain = l_uri.Host})
                     Next
                 End If
 
