@@ -4,8 +4,14 @@ Imports Xunit
 
 ' The jobs that meet the gateway (GWS) stand-in: the browser driver (J1), the helper DLL info (J21),
 ' the licence refusal (J2, J22, J23) and, behind the licence, J23's PAN cache on the gateway.
+<Collection("StandIn")>
 Public Class GatewayTests
     Private Const REFUSED As String = "Licence refused by the gateway stand-in"
+
+    ' These jobs start with no browser open, as on the host before GetCaptcha.
+    Public Sub New()
+        StandIn.Start().CloseDriver()
+    End Sub
 
     Private Shared Sub PrepareDriver(browser As Integer, folder As String, driverName As String, keptLine As String)
         Dim busy = StandIn.Start()

@@ -1,8 +1,7 @@
 Imports Xunit
 
-<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
-
 ' The rules the jobs rest on: dates, numbers, the gateway's URL and the unknown report id.
+<Collection("StandIn")>
 Public Class RulesTests
 
     <Fact>
