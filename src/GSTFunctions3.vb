@@ -484,6 +484,7 @@ Public Class GSTFunctions3
                 System.Threading.Thread.Sleep(1000)
                 eleDownloadSummaryBtn.Click()
                 Call CreateLogFile("Clicked the DOWNLOAD PDF button.")
+                System.Threading.Thread.Sleep(2000)
             Else
                 Call CreateLogFile("Download button not found.")
                 Return False
@@ -970,6 +971,7 @@ Public Class GSTFunctions3
                 If eleUploadBtn.Displayed AndAlso eleUploadBtn.Enabled Then
                     l_js.ExecuteScript("arguments[0].click();", eleUploadBtn)
                     Call CreateLogFile("Clicked 'Download GSTR-4 Summary (PDF)' button." & vbCrLf)
+                    System.Threading.Thread.Sleep(2000)
                     l_pdfFilePath = GetLatestDownloadedFilePath()
                     g_driver.Navigate().GoToUrl(l_gstnURL)
                     l_ReportAPIUsage.ReportID = 5017  'For instrumentation
@@ -1326,6 +1328,7 @@ Public Class GSTFunctions3
                 System.Threading.Thread.Sleep(500)
                 pdfButtons(0).Click()
                 Call CreateLogFile("Clicked final pdf button " & vbCrLf)
+                System.Threading.Thread.Sleep(1500)
                 l_pdfFilePath = GetLatestDownloadedFilePath()
             Else
                 'If final PDF button is NOT available, click "Preview Draft GSTR-9" button
