@@ -97,4 +97,13 @@ Public Class GatewayTests
         Assert.True(CBool(search.Invoke(bfp, args)))
         Assert.Equal({"PERSON NAME", "Valid", "Active", "Found"}, CType(args(1), Collection).Cast(Of Object).Select(Function(o) CStr(o)).ToArray())
     End Sub
+
+    <Fact>
+    Public Sub HelperDllStepStopsWhereTheDllIsMissing()
+        StandIn.Start()
+        Dim validate = GetType(GarroNia.BFPFunctions1).GetMethod("ValidatePANthruDLL", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        Dim args As Object() = {StandIn.ICol(6003, StandIn.APP_DETAILS, "", "", "AAAPZ9999K", "", "", "", True), New Collection()}
+        Assert.False(CBool(validate.Invoke(New GarroNia.BFPFunctions1(), args)))
+        Assert.Equal({""}, CType(args(1), Collection).Cast(Of Object).ToArray())
+    End Sub
 End Class
