@@ -109,6 +109,7 @@ Public Class HttpStandIn
         Catch ex As SocketException
         Catch ex As ObjectDisposedException
         Catch ex As System.Security.Authentication.AuthenticationException
+        Catch ex As AggregateException When TypeOf ex.InnerException Is IOException
         End Try
     End Sub
 
