@@ -51,7 +51,7 @@ Module Host
             For Each part In line.Split("|"c)
                 items.Add(part)
             Next
-            Dim oCol As Object = Nothing
+            Dim oCol As Object = New Collection()
             Console.WriteLine("ProcessFunctions: " & busy.ProcessFunctions(cookies, items, oCol))
             If oCol IsNot Nothing Then
                 For Each item In oCol
