@@ -491,6 +491,7 @@ Public Class GSTFunctions3
             End If
 
             l_pdfFilePath = GetLatestDownloadedFilePath()
+            Return True
 
         Catch ex As Exception
             l_ErrMsg = ex.Message

@@ -77,7 +77,7 @@ Public Class PagesTests
     <Fact>
     Public Sub GSTR1SummaryThroughTheOlderDashboardPath()
         Dim oCol As Object = Nothing
-        Call New GarroNia.GSTFunctions3().UploadCMP08Data(m_Cookies, StandIn.ICol(Nothing, "May", 2025), oCol)
+        Assert.True(New GarroNia.GSTFunctions3().UploadCMP08Data(m_Cookies, StandIn.ICol(Nothing, "May", 2025), oCol))
         Assert.Equal("", oCol(1))
         AssertPdf(CStr(oCol(2)), {"GSTR-1 summary", "2025-26 May"})
     End Sub
