@@ -17,6 +17,7 @@ Imports OpenQA.Selenium.Edge
 Public Class BusyLib
 
     Private m_ValidateAppDtls As Boolean
+    Private m_RelaunchingBrowser As Boolean
 
     Private m_ObjGSTFunct1 As New GSTFunctions1
     Private m_ObjGSTFunct2 As New GSTFunctions2
@@ -164,11 +165,9 @@ Public Class BusyLib
                     Dim element = g_driver.FindElements(By.XPath("//*[@id='username']"))
                     CreateLogFile("element.count " & element.Count & vbCrLf)
 
-                    If element.Count > 0 Then
-                        If element(0).Displayed Then
-                            g_driver.FindElement(By.Id("username")).SendKeys("a")
-                            Exit Do
-                        End If
+                    If element.Count > 0 AndAlso element(0).Displayed Then
+                        g_driver.FindElement(By.Id("username")).SendKeys("a")
+                        Exit Do
                     Else
                         retryCount += 1
                         CreateLogFile("Content not visible, refreshing... Attempt: " & retryCount & vbCrLf)
@@ -204,11 +203,13 @@ Public Class BusyLib
                 ElseIf p_ICol(2) = 2 Then
                     p_ErrMsg = "Kindly update your Ms Edge Browser"
                 End If
-            ElseIf InStr(1, p_ErrMsg, "An error occurred while sending the request", vbTextCompare) <> 0 Or InStr(1, p_ErrMsg, "Invalid Session Id", vbTextCompare) <> 0 Then
+            ElseIf (InStr(1, p_ErrMsg, "An error occurred while sending the request", vbTextCompare) <> 0 Or InStr(1, p_ErrMsg, "Invalid Session Id", vbTextCompare) <> 0) AndAlso Not m_RelaunchingBrowser Then
                 p_ErrMsg = ""
 
                 CloseDriver()
+                m_RelaunchingBrowser = True
                 GetCaptcha = GetCaptcha(p_screenshotBytes, p_ErrMsg, p_ErrCode, p_ICol)
+                m_RelaunchingBrowser = False
             End If
 
             If TypeOf ex Is AggregateException Then
@@ -859,7 +860,10 @@ Public Class BusyLib
             For Each proc As Process In runningInstances
                 Try
                     Dim fPath As String = "[Access Denied or Not Available]"
-                    fPath = proc.MainModule.FileName
+                    Try
+                        fPath = proc.MainModule.FileName
+                    Catch ex As Exception
+                    End Try
 
                     proc.Kill()
                     CreateLogFile("Running process """ & driverProcess & """ (ID: " & proc.Id & ") was found at path: " & fPath & ". It was successfully terminated from Task Manager.")

@@ -525,8 +525,8 @@ Friend Module CommonFunctions
             .WindowStyle = ProcessWindowStyle.Normal
         }
 
-            ' Launch the batch file without waiting for it to exit.
-            Process.Start(psi)
+            ' Launch the batch file and wait for it, so that the caller's recheck sees its result.
+            Process.Start(psi)?.WaitForExit()
 
         Catch ex As Exception
             CreateLogFile("Error in RegisterTdsTcsDLL: " & ex.Message)
@@ -556,15 +556,15 @@ Friend Module CommonFunctions
             ' This file will attempt to unregister and then register the DLL.
             If Not File.Exists(tempBatchFilePath) Then
                 Using sw As New StreamWriter(tempBatchFilePath, False)
-                    sw.WriteLine(String.Format("{0} WebServiceBase.dll /u /codebase /tlb", Path.Combine(p_Path, "RegAsm.exe")))
-                    sw.WriteLine(String.Format("{0} WebServiceBase.dll /codebase /tlb", Path.Combine(p_Path, "RegAsm.exe")))
+                    sw.WriteLine(String.Format("""{0}"" WebServiceBase.dll /u /codebase /tlb", Path.Combine(p_Path, "RegAsm.exe")))
+                    sw.WriteLine(String.Format("""{0}"" WebServiceBase.dll /codebase /tlb", Path.Combine(p_Path, "RegAsm.exe")))
                 End Using
             End If
 
             ' Create the batch file for registration (for manual use).
             If Not File.Exists(batchFilePath) Then
                 Using sw As New StreamWriter(batchFilePath, False)
-                    sw.WriteLine(String.Format("{0} WebServiceBase.dll /codebase /tlb", Path.Combine(p_Path, "RegAsm.exe")))
+                    sw.WriteLine(String.Format("""{0}"" WebServiceBase.dll /codebase /tlb", Path.Combine(p_Path, "RegAsm.exe")))
                     sw.WriteLine("pause")
                 End Using
             End If
@@ -572,7 +572,7 @@ Friend Module CommonFunctions
             ' Create the batch file for unregistration (for manual use).
             If Not File.Exists(unregBatchFilePath) Then
                 Using sw As New StreamWriter(unregBatchFilePath, False)
-                    sw.WriteLine(String.Format("{0} WebServiceBase.dll /u /codebase /tlb", Path.Combine(p_Path, "RegAsm.exe")))
+                    sw.WriteLine(String.Format("""{0}"" WebServiceBase.dll /u /codebase /tlb", Path.Combine(p_Path, "RegAsm.exe")))
                     sw.WriteLine("pause")
                 End Using
             End If

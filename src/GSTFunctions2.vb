@@ -246,9 +246,8 @@ Public Class GSTFunctions2
             p_OCol = l_OCollection
         End Try
 
-        ' Success depends only on l_ErrMsg being empty, not on the search result. A row error
-        ' logged before a later row downloads leaves a message, so that case returns False even
-        ' though a file path and usage were recorded.
+        ' Success depends on l_ErrMsg being empty. A download clears any row error logged
+        ' before it, so a later row's download still returns True.
         If String.IsNullOrEmpty(l_ErrMsg) Then
             Success = True
         End If
@@ -359,6 +358,7 @@ Public Class GSTFunctions2
                                                 Thread.Sleep(3000)
                                                 p_FilePath = CommonFunctions.GetLatestDownloadedFilePath
                                                 CommonFunctions.CreateLogFile("File Downloaded: " & p_FilePath & vbCrLf)
+                                                p_ErrMsg = ""
                                                 Return True
                                             End If
                                         Next

@@ -652,7 +652,7 @@ Public Class GSTFunctions3
                 Call CreateLogFile("clicked GSTR3B box" & vbCrLf)
                 System.Threading.Thread.Sleep(1000)
 
-                Dim eleClosebtn As IWebElement = g_driver.FindElement(By.XPath("//button[contains(@class,'btn-default') and normalize-space()='CLOSE']"))
+                Dim eleClosebtn As IWebElement = g_driver.FindElements(By.XPath("//button[contains(@class,'btn-default') and normalize-space()='CLOSE']")).FirstOrDefault()
 
                 If eleClosebtn IsNot Nothing Then
                     System.Threading.Thread.Sleep(1000)

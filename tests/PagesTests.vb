@@ -50,6 +50,7 @@ Public Class PagesTests
         AssertDownloaded(Run(5001), 5001, "Registration Certificate")
     End Sub
 
+    ' Page 3 holds an undated reminder, whose row fails before the order's row matches.
     <Fact>
     Public Sub NoticeOnALaterPageDownloadsAndAMissingOneIsReported()
         AssertDownloaded(Run(5005, New Date(2026, 8, 18), "ZA2708260000077", "Order"), 5005, "ZA2708260000077")
@@ -83,10 +84,13 @@ Public Class PagesTests
     End Sub
 
     <Theory>
-    <InlineData("April", "GSTR-3B filed return")>
-    <InlineData("May", "GSTR-3B draft")>
-    Public Sub GSTR3BFiledElseDraft(month As String, document As String)
-        AssertDownloaded(Run(5013, month, 2025), 5013, document, "2025-26 " & month)
+    <InlineData("April", "GSTR-3B filed return", "")>
+    <InlineData("May", "GSTR-3B draft", "")>
+    <InlineData("June", "GSTR-3B draft", "Please go to the portal and file nil return. ")>
+    Public Sub GSTR3BFiledElseDraft(month As String, document As String, message As String)
+        Dim result = Run(5013, month, 2025)
+        AssertDownloaded(result, 5013, document, "2025-26 " & month)
+        Assert.Equal(message, result.Item2(2))
     End Sub
 
     <Theory>

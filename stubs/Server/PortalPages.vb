@@ -83,7 +83,7 @@ Public Module PortalPages
         Dim s As New StringBuilder("<h2>View Notices and Orders</h2><table><thead><tr><th>ID</th><th>Type</th><th>Description</th><th>Date of Issuance</th><th>Issued By</th><th></th></tr></thead><tbody>")
         For Each n In all.Skip((page - 1) * NOTICES_PER_PAGE).Take(NOTICES_PER_PAGE)
             s.Append("<tr><td>" & Portal.Html(n("id")) & "</td><td>" & Portal.Html(n("type")) & "</td><td>" & Portal.Html(n("description")) & "</td>" &
-                     "<td data-title-text=""Date of Issuance"">" & Portal.Html(n("dtOfIssue")) & "</td><td>" & Portal.Html(n("issuedBy")) & "</td>" &
+                     "<td" & If(n("dtOfIssue") Is Nothing, "", " data-title-text=""Date of Issuance""") & ">" & Portal.Html(n("dtOfIssue")) & "</td><td>" & Portal.Html(n("issuedBy")) & "</td>" &
                      "<td><a href=""/download?doc=notice&amp;period=" & Portal.Html(n("id")) & """ data-ng-click=""dwnldSuppDoc(notice)"">Download</a></td></tr>")
         Next
         s.Append("</tbody></table><ul class=""pagination""><li class=""page-item" & If(page >= last, " disabled", "") & """>" &
@@ -126,14 +126,20 @@ Public Module PortalPages
                 s.Append("<a href=""/returns/auth/gstr1?fin=" & Uri.EscapeDataString(fin) & "&amp;mon=" & Uri.EscapeDataString(mon) & """><div class=""hd""><p>GSTR1</p></div></a>")
             End If
             s.Append("<div><a href=""#"" onclick=""document.getElementById('m3b').className='modal';return false;""><div class=""hd""><p>GSTR-3B</p></div></a>")
-            If ReturnState(user, "GSTR3B", fin, mon) = "filed" Then
+            Dim gstr3b = ReturnState(user, "GSTR3B", fin, mon)
+            If gstr3b = "filed" Then
                 s.Append(DownloadButton("gstr3b", period, "DOWNLOAD", " data-ng-click=""downloadGSTR3Bpdf()"""))
             Else
                 s.Append("<button type=""button"" data-ng-click=""offlinepath()"">PREPARE OFFLINE</button>")
             End If
-            s.Append("</div><div id=""m3b"" class=""modal hide""><p>Prepare GSTR-3B online or offline.</p><button type=""button"" class=""btn btn-default"" " &
-                     "onclick=""document.getElementById('m3b').className='modal hide';document.getElementById('draft3b').className='';"">CLOSE</button></div>" &
-                     "<div id=""draft3b"" class=""hide"">" & DownloadButton("gstr3bdraft", period, "DOWNLOAD DRAFT (PDF)", " data-ng-click=""downloadPrePdf()""") & "</div>")
+            Dim draft3b = DownloadButton("gstr3bdraft", period, "DOWNLOAD DRAFT (PDF)", " data-ng-click=""downloadPrePdf()""")
+            If gstr3b = "nil" Then
+                s.Append("</div><div id=""m3b"" class=""modal hide""><span>Do you want to file Nil return?</span> " & draft3b & "</div>")
+            Else
+                s.Append("</div><div id=""m3b"" class=""modal hide""><p>Prepare GSTR-3B online or offline.</p><button type=""button"" class=""btn btn-default"" " &
+                         "onclick=""document.getElementById('m3b').className='modal hide';document.getElementById('draft3b').className='';"">CLOSE</button></div>" &
+                         "<div id=""draft3b"" class=""hide"">" & draft3b & "</div>")
+            End If
         End If
         Return Portal.Page("Returns Dashboard", user, s.ToString())
     End Function
