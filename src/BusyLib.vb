@@ -507,6 +507,7 @@ Public Class BusyLib
                 Else
                     File.Delete(tempZipFile)
                     CreateLogFile("Driver Exe File already used by other prcoess" & vbCrLf)
+                    DownloadAndExtractChromeDriver = False
                     Exit Function
                 End If
 
@@ -576,6 +577,7 @@ Public Class BusyLib
                 '    Expected Output : 115.0.5790.75
 
                 versionInfoProcess.WaitForExit()
+                versionInfoProcess.Dispose()
 
                 Dim parts As Array = output.Split(" "c)
 

@@ -8,6 +8,7 @@ Friend Module CommonFunctions
         If p_ex.Response IsNot Nothing Then
             Dim resp As HttpWebResponse = TryCast(p_ex.Response, HttpWebResponse)
             p_StatusCode = CType(resp.StatusCode, Integer)
+            resp.Close()
         Else
             If p_ex.Status = WebExceptionStatus.Timeout Then
                 p_StatusCode = 1
@@ -118,6 +119,7 @@ Friend Module CommonFunctions
             p_ErrMsg = ex.Message
             CreateLogFile("Error In GetAutomationAPIURLFromGWS Function :" & p_ErrMsg & vbCrLf)
         Finally
+            If Response IsNot Nothing Then Response.Close()
             Request = Nothing
             Response = Nothing
         End Try

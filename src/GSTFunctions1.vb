@@ -126,6 +126,7 @@ Public Class GSTFunctions1
         Catch ex As Exception
             p_ErrMsg = ex.Message
         Finally
+            If lctr_Resp IsNot Nothing Then lctr_Resp.Close()
             lctr_Resp = Nothing
         End Try
         Return lb_Success

@@ -499,6 +499,7 @@ Public Class GSTFunctions2
         Catch Ex As Exception
             p_ErrMsg = Ex.Message
         Finally
+            If l_webresponse IsNot Nothing Then l_webresponse.Close()
             l_webresponse = Nothing
         End Try
     End Function

@@ -197,10 +197,12 @@ Public Class GSTFunctions3
             Call CreateLogFile("Clicked the Search button " & vbCrLf)
 
             System.Threading.Thread.Sleep(1500)
-            ' Returning Nothing keeps the wait polling for up to 15 seconds, after which Until
-            ' throws WebDriverTimeoutException and the Catch reports it. The first hd tile with a
-            ' matching paragraph wins.
-            Dim eleGSTR1Box As IWebElement = New WebDriverWait(g_driver, TimeSpan.FromSeconds(15)).Until(Function(d)
+            ' Returning Nothing keeps the wait polling for up to 15 seconds; its timeout leaves
+            ' eleGSTR1Box Nothing, for the message below. The first hd tile with a matching
+            ' paragraph wins.
+            Dim eleGSTR1Box As IWebElement = Nothing
+            Try
+                eleGSTR1Box = New WebDriverWait(g_driver, TimeSpan.FromSeconds(15)).Until(Function(d)
                                                                                                               Dim hdDivs = d.FindElements(By.ClassName("hd"))
                                                                                                               For Each hdDiv In hdDivs
                                                                                                                   Dim pElements = hdDiv.FindElements(By.TagName("p"))
@@ -218,6 +220,8 @@ Public Class GSTFunctions3
                                                                                                               Next
                                                                                                               Return Nothing
                                                                                                           End Function)
+            Catch ex As WebDriverTimeoutException
+            End Try
 
             If eleGSTR1Box Is Nothing Then
                 Call CreateLogFile("Could not find the clickable GSTR1 box." & vbCrLf)

@@ -109,8 +109,9 @@ Public Class BFPFunctions1
                 Exit Function
             End If
 
-            ' This failure exits without adding anything to p_OCol.
+            ' This failure passes its message back in p_OCol, as ValidatePANthruDLL does.
             If Not RegisteredTDSTCSDLL(lStrErr) Then
+                p_OCol.add(lStrErr)
                 Exit Function
             End If
 
