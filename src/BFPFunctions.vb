@@ -48,7 +48,7 @@ Public Class BFPFunctions1
 
                     ' Deserialize the JSON string into an object (using Newtonsoft.Json library)
                     Dim lObjRes As JObject = JObject.Parse(lStrJsonRes)
-                    If lObjRes("status")?.ToString() = "success" Then
+                    If lObjRes("status")?.ToString() = GWS_RESPONSE_STATUS_SUCCESS Then
                         Dim lObjLatestDllInfo As JToken = lObjRes("data")?("response")
                         If lObjLatestDllInfo IsNot Nothing Then
                             lOCol.Add(lObjLatestDllInfo("DllVerOnServer")?.ToString())
@@ -177,7 +177,7 @@ Public Class BFPFunctions1
             End If
 
             If ValidatePAN Then
-                lUdtReportAPIUsage.ReportID = 6003
+                lUdtReportAPIUsage.ReportID = SC_BFP_PAN_VALIDATE
                 ' 6031 counts results taken from the GWS cache and 6032 counts results from the
                 ' helper component. Usage is recorded only when validation succeeded.
                 lUdtReportAPIUsage.ReportSubType = If(lBlnAnyPANAvailableinGWS, 6031, 6032)
@@ -281,7 +281,7 @@ Public Class BFPFunctions1
                     Using lSR As New StreamReader(lResp.GetResponseStream())
                         Dim lStrJSONRes As String = lSR.ReadToEnd()
                         Dim lObjRes As JObject = JObject.Parse(lStrJSONRes)
-                        If lObjRes("status")?.ToString() = "success" Then
+                        If lObjRes("status")?.ToString() = GWS_RESPONSE_STATUS_SUCCESS Then
                             Return True
                         Else
                             lStrError = lObjRes("errorMessage")?.ToString()
@@ -321,7 +321,7 @@ Public Class BFPFunctions1
                     Using lSR As New StreamReader(lResp.GetResponseStream())
                         Dim lStrJSONRes As String = lSR.ReadToEnd()
                         Dim lObjRes As JObject = JObject.Parse(lStrJSONRes)
-                        If lObjRes("status")?.ToString() = "success" Then
+                        If lObjRes("status")?.ToString() = GWS_RESPONSE_STATUS_SUCCESS Then
 
                             Dim lObjPANDet As JToken = lObjRes("data")?("response")
                             If lObjPANDet IsNot Nothing Then

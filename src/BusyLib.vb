@@ -32,41 +32,41 @@ Public Class BusyLib
 
         Try
             Select Case CInt(p_ICol(1))
-                Case 5002, 5003
+                Case CONFIG_GST_AUTO_SEARCH_ORDER_DATA, CONFIG_GST_AUTO_SEARCH_NOTICE_DATA
                     ProcessFunctions = m_ObjGSTFunct2.FetchGSTNoticeOrderData(p_Cookiesdict, p_ICol, p_OCol)
-                Case 5004, 5005
+                Case CONFIG_GST_AUTO_DOWNLOAD_NOTICE, CONFIG_GST_AUTO_DOWNLOAD_ORDER
                     ProcessFunctions = m_ObjGSTFunct2.DownloadGSTNoticeOrderPDF(p_ICol, p_OCol)
-                Case 5001
+                Case CONFIG_GST_AUTO_DOWNLOAD_REG_CERTIFICATE
                     ProcessFunctions = m_ObjGSTFunct3.DownloadRegCertificate(p_Cookiesdict, p_OCol)
-                Case 5006
+                Case CONFIG_GST_AUTO_SEARCH_GSTIN_DATA
                     ProcessFunctions = m_ObjGSTFunct1.ValidateGSTIN(p_Cookiesdict, p_ICol, p_OCol)
-                Case 5007
+                Case CONFIG_GST_AUTO_DOWNLOAD_GSTR1_PDF
                     ProcessFunctions = m_ObjGSTFunct3.DownloadGSTR1PDF(p_Cookiesdict, p_ICol, p_OCol)
-                Case 5008
+                Case CONFIG_GST_AUTO_CHALLAN_BANK_LIST
                     ProcessFunctions = m_ObjGSTFunct2.GetBankList4Challan(p_Cookiesdict, p_ICol, p_OCol)
-                Case 5009
+                Case CONFIG_GST_AUTO_CHALLAN_REMITBANK_LIST
                     ProcessFunctions = m_ObjGSTFunct2.GetRemitBankList4Challan(p_Cookiesdict, p_ICol, p_OCol)
-                Case 5010
+                Case CONFIG_GST_AUTO_CREATE_CHALLAN
                     ProcessFunctions = m_ObjGSTFunct2.CreateChallan(p_Cookiesdict, p_ICol, p_OCol)
-                Case 5012
+                Case CONFIG_GST_AUTO_DOWNLOAD_CHALLAN_PDF
                     ProcessFunctions = m_ObjGSTFunct2.DownloadChlnPDF(p_ICol, p_OCol)
-                Case 5013
+                Case CONFIG_GST_AUTO_DOWNLOAD_GSTR3B_PDF
                     ProcessFunctions = m_ObjGSTFunct3.DownloadGSTR3BPDF(p_Cookiesdict, p_ICol, p_OCol)
-                Case 5016
+                Case CONFIG_GST_AUTO_AGGREGATE_TURNOVER
                     ProcessFunctions = m_ObjGSTFunct3.GetPANTurnoverDetails(p_Cookiesdict, p_ICol, p_OCol)
-                Case 5017
+                Case CONFIG_GST_AUTO_DOWNLOAD_GSTR4_ANNUAL_PDF
                     ProcessFunctions = m_ObjGSTFunct3.DownloadGSTR4AnnualPDF(p_ICol, p_OCol)
-                Case 5018
+                Case CONFIG_GST_AUTO_VIEW_FILING_DETAILS
                     ProcessFunctions = m_ObjGSTFunct3.GetGSTFilingDetails(p_Cookiesdict, p_ICol, p_OCol)
-                Case 5019
+                Case CONFIG_GST_AUTO_CHANGE_FILING_FREQUENCY
                     ProcessFunctions = m_ObjGSTFunct3.ChangeFilingFrequency(p_ICol)
-                Case 6001
+                Case SC_BFP_TDSTCS_LATEST_DLL_INFO
                     ProcessFunctions = m_ObjBFPFunct1.CheckTDSTCSLatestDllInfo(p_ICol, p_OCol)
-                Case 6002
+                Case SC_BFP_PAN_GET_CAPTCHA
                     ProcessFunctions = m_ObjBFPFunct1.GetCaptchaforPANValidation(p_ICol, p_OCol)
-                Case 6003
+                Case SC_BFP_PAN_VALIDATE
                     ProcessFunctions = m_ObjBFPFunct1.ValidatePAN(p_ICol, p_OCol)
-                Case 5020
+                Case CONFIG_GST_AUTO_DOWNLOAD_GSTR9_PDF
                     ProcessFunctions = m_ObjGSTFunct3.DownloadGSTR9PDF(p_ICol, p_OCol)
                 Case Else
                     ProcessFunctions = False
@@ -115,7 +115,7 @@ Public Class BusyLib
         End If
 
         If g_driver Is Nothing Then
-            If p_ICol(2) = 1 Then
+            If p_ICol(2) = BROWSER_CHROME Then
                 Return DownloadChromeDriver(p_ICol, p_ErrMsg, p_ErrCode)
             Else
                 Return DownloadEdgeDriver(p_ICol, p_ErrMsg, p_ErrCode)
@@ -197,10 +197,10 @@ Public Class BusyLib
             p_ErrMsg = ex.Message
 
             If InStr(1, p_ErrMsg, "tab crashed", vbTextCompare) <> 0 Then
-                p_ErrCode = 8
-                If p_ICol(2) = 1 Then
+                p_ErrCode = ERR_INVALID_BROWSER
+                If p_ICol(2) = BROWSER_CHROME Then
                     p_ErrMsg = "Kindly update your Chrome Browser"
-                ElseIf p_ICol(2) = 2 Then
+                ElseIf p_ICol(2) = BROWSER_EDGE Then
                     p_ErrMsg = "Kindly update your Ms Edge Browser"
                 End If
             ElseIf (InStr(1, p_ErrMsg, "An error occurred while sending the request", vbTextCompare) <> 0 Or InStr(1, p_ErrMsg, "Invalid Session Id", vbTextCompare) <> 0) AndAlso Not m_RelaunchingBrowser Then
@@ -392,7 +392,7 @@ Public Class BusyLib
 
                     If Not DownloadChromeDriver Then
                         p_ErrMsg = "Kindly update your Google Chrome to use this feature."
-                        p_ErrCode = 8
+                        p_ErrCode = ERR_INVALID_BROWSER
                     End If
 
                 Else
@@ -428,7 +428,7 @@ Public Class BusyLib
             Next
             If Not IsChromeInstalled Then
                 p_ErrMsg = "To use this feature kindly install Google Chrome."
-                p_ErrCode = 8
+                p_ErrCode = ERR_INVALID_BROWSER
             End If
 
         Catch ex As Exception
@@ -477,7 +477,7 @@ Public Class BusyLib
             FlushCol(col)
 
             col.Add(p_ICol(3))
-            col.Add(5014)
+            col.Add(CONFIG_GST_AUTO_CHROME_BROWSER_URL)
 
             If Not Directory.Exists(g_DriverDirectory) Then
                 Directory.CreateDirectory(g_DriverDirectory)
@@ -616,7 +616,7 @@ Public Class BusyLib
 
                     If Not DownloadEdgeDriver Then
                         p_ErrMsg = "Kindly update your Microsoft Edge to use this feature."
-                        p_ErrCode = 8
+                        p_ErrCode = ERR_INVALID_BROWSER
                     End If
 
                 Else
@@ -625,7 +625,7 @@ Public Class BusyLib
                 End If
             Else
                 p_ErrMsg = "To use this feature kindly install Microsoft Edge."
-                p_ErrCode = 8
+                p_ErrCode = ERR_INVALID_BROWSER
             End If
 
         Catch ex As Exception
@@ -667,7 +667,7 @@ Public Class BusyLib
             FlushCol(col)
 
             col.Add(p_ICOl(3))
-            col.Add(5015)
+            col.Add(CONFIG_GST_AUTO_EDGE_BROWSER_URL)
 
             If Not Directory.Exists(g_DriverDirectory) Then
                 Directory.CreateDirectory(g_DriverDirectory)
@@ -771,7 +771,7 @@ Public Class BusyLib
     Private Sub CreateDriverObject(p_SelectedBrowser As Integer)
         If g_driver Is Nothing Then
 
-            If p_SelectedBrowser = 1 Then
+            If p_SelectedBrowser = BROWSER_CHROME Then
                 Dim chromeoptn As New ChromeOptions()
 
                 CreateLogFile("Created chrome NewOption" & vbCrLf)
@@ -804,7 +804,7 @@ Public Class BusyLib
                 g_driver = New ChromeDriver(service, chromeoptn)
                 CreateLogFile("chrome Launched" & vbCrLf)
 
-            ElseIf p_SelectedBrowser = 2 Then
+            ElseIf p_SelectedBrowser = BROWSER_EDGE Then
 
                 Dim edgeoptn As New EdgeOptions()
 

@@ -11,7 +11,7 @@ Friend Module CommonFunctions
             resp.Close()
         Else
             If p_ex.Status = WebExceptionStatus.Timeout Then
-                p_StatusCode = 1
+                p_StatusCode = GWS_ERR_REQTIMEOUT
             End If
         End If
         p_ErrMsg = p_ex.Message
@@ -98,7 +98,7 @@ Friend Module CommonFunctions
                 Dim responseReader As StreamReader = New StreamReader(responsStream)
                 Dim s As String = responseReader.ReadToEnd().ToString()
                 Dim jb As JObject = JObject.Parse(s.ToString)
-                If CStr(jb("status")) = "success" Then
+                If CStr(jb("status")) = GWS_RESPONSE_STATUS_SUCCESS Then
                     p_AutomationAPIUrl = jb("data")("response")("url").ToString()
                     GetAutomationAPIURLFromGWS = True
                 Else
@@ -163,7 +163,7 @@ Friend Module CommonFunctions
             request.Headers("TotalValue") = 0
             request.Headers("APIVersion") = "1"
             request.Headers("APIStatus") = p_udtDet.APIStatus
-            request.Headers("GSPCode") = CStr(98)
+            request.Headers("GSPCode") = CStr(GSP_AUTOMATION)
             request.Headers("ErrCode") = p_udtDet.ErrCode
             request.Headers("ErrMessage") = p_udtDet.ErrMsg
 

@@ -90,9 +90,8 @@ Public Class GSTFunctions1
 
         Try
             Dim data As Byte() = Encoding.UTF8.GetBytes(lstr_postdata)
-            ' 3072 is the value of Tls12. This setting is process-wide and applies to every later
-            ' connection.
-            ServicePointManager.SecurityProtocol = CType(3072, SecurityProtocolType)
+            ' This setting is process-wide and applies to every later connection.
+            ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
             Dim lo_Request As HttpWebRequest = CType(WebRequest.Create(p_url), HttpWebRequest)
 
             lo_Request.ContentLength = data.Length

@@ -442,7 +442,7 @@ Public Class GSTFunctions2
 
             If FetchBankList(l_CookieContainer, l_url, l_RespJosnstr, l_ErrMsg) Then
                 GetBankList4Challan = True
-                l_APIReportUsage.ReportID = 5008
+                l_APIReportUsage.ReportID = CONFIG_GST_AUTO_CHALLAN_BANK_LIST
                 l_APIReportUsage.ReportSubType = ""
                 l_APIReportUsage.ReportFormat = "Direct"
                 l_APIReportUsage.APIStatus = "S"
@@ -538,7 +538,7 @@ Public Class GSTFunctions2
 
             If FetchRemitBankList(l_CookieContainer, l_url, l_RespJosnstr, l_ErrMsg) Then
                 GetRemitBankList4Challan = True
-                l_APIReportUsage.ReportID = 5009
+                l_APIReportUsage.ReportID = CONFIG_GST_AUTO_CHALLAN_REMITBANK_LIST
                 l_APIReportUsage.ReportSubType = ""
                 l_APIReportUsage.ReportFormat = "Direct"
                 l_APIReportUsage.APIStatus = "S"
@@ -626,7 +626,7 @@ Public Class GSTFunctions2
 
             If CreateChallanOnGstPortal(l_CookieContainer, l_url, l_InputCol, l_RespJosnstr, l_ErrMsg) Then
                 CreateChallan = True
-                l_APIReportUsage.ReportID = 5010
+                l_APIReportUsage.ReportID = CONFIG_GST_AUTO_CREATE_CHALLAN
                 l_APIReportUsage.ReportSubType = ""
                 l_APIReportUsage.ReportFormat = "Direct"
                 l_APIReportUsage.APIStatus = "S"

@@ -77,7 +77,7 @@ Public Class GSTFunctions3
             l_pdfFilePath = GetLatestDownloadedFilePath()
             l_OCol.Add(l_pdfFilePath)
             p_OCol = l_OCol
-            l_ReportAPIUsage.ReportID = 5001 'For instrumentation
+            l_ReportAPIUsage.ReportID = CONFIG_GST_AUTO_DOWNLOAD_REG_CERTIFICATE 'For instrumentation
             l_ReportAPIUsage.ReportSubType = ""
             l_ReportAPIUsage.ReportFormat = "Direct"
             l_ReportAPIUsage.APIStatus = "S"
@@ -315,7 +315,7 @@ Public Class GSTFunctions3
             g_driver.Navigate().GoToUrl(l_gstnURL)
             ' Usage is counted only on this success path, and each download method reports under
             ' its own ReportID.
-            l_ReportAPIUsage.ReportID = 5007 'For instrumentation
+            l_ReportAPIUsage.ReportID = CONFIG_GST_AUTO_DOWNLOAD_GSTR1_PDF 'For instrumentation
             l_ReportAPIUsage.ReportSubType = ""
             l_ReportAPIUsage.ReportFormat = "Direct"
             l_ReportAPIUsage.APIStatus = "S"
@@ -690,7 +690,7 @@ Public Class GSTFunctions3
 
             l_pdfFilePath = GetLatestDownloadedFilePath()
             g_driver.Navigate().GoToUrl(l_gstnURL)
-            l_ReportAPIUsage.ReportID = 5013 'For instrumentation
+            l_ReportAPIUsage.ReportID = CONFIG_GST_AUTO_DOWNLOAD_GSTR3B_PDF 'For instrumentation
             l_ReportAPIUsage.ReportSubType = ""
             l_ReportAPIUsage.ReportFormat = "Direct"
             l_ReportAPIUsage.APIStatus = "S"
@@ -770,7 +770,7 @@ Public Class GSTFunctions3
                 If CallPANTurnoverAPI(l_Cookies, l_AppURL, l_RespJsonstr, l_ErrorMsg) Then
                     l_OCol.Add(l_RespJsonstr)
                     p_OCol = l_OCol
-                    l_ReportAPIUsage.ReportID = 5016 'For instrumentation
+                    l_ReportAPIUsage.ReportID = CONFIG_GST_AUTO_AGGREGATE_TURNOVER 'For instrumentation
                     l_ReportAPIUsage.ReportSubType = ""
                     l_ReportAPIUsage.ReportFormat = "Direct"
                     l_ReportAPIUsage.APIStatus = "S"
@@ -979,7 +979,7 @@ Public Class GSTFunctions3
                     System.Threading.Thread.Sleep(2000)
                     l_pdfFilePath = GetLatestDownloadedFilePath()
                     g_driver.Navigate().GoToUrl(l_gstnURL)
-                    l_ReportAPIUsage.ReportID = 5017  'For instrumentation
+                    l_ReportAPIUsage.ReportID = CONFIG_GST_AUTO_DOWNLOAD_GSTR4_ANNUAL_PDF 'For instrumentation
                     l_ReportAPIUsage.ReportSubType = ""
                     l_ReportAPIUsage.ReportFormat = "Direct"
                     l_ReportAPIUsage.APIStatus = "S"
@@ -1063,7 +1063,7 @@ Public Class GSTFunctions3
                     ' returns the default False.
                     GetGSTFilingDetails = True
                     Call CreateLogFile("API successfully called. Response generated " & vbCrLf)
-                    l_ReportAPIUsage.ReportID = 5018 'For instrumentation
+                    l_ReportAPIUsage.ReportID = CONFIG_GST_AUTO_VIEW_FILING_DETAILS 'For instrumentation
                     l_ReportAPIUsage.ReportSubType = ""
                     l_ReportAPIUsage.ReportFormat = "Direct"
                     l_ReportAPIUsage.APIStatus = "S"
@@ -1197,7 +1197,7 @@ Public Class GSTFunctions3
                     Dim okBtn As IWebElement = g_driver.FindElement(By.CssSelector("button.btn.btn-primary[data-dismiss='modal']"))
                     l_js.ExecuteScript("arguments[0].click();", okBtn)
                     Call CreateLogFile("clicked changed frequency successfully " & vbCrLf)
-                    l_ReportAPIUsage.ReportID = 5019 'For instrumentation
+                    l_ReportAPIUsage.ReportID = CONFIG_GST_AUTO_CHANGE_FILING_FREQUENCY 'For instrumentation
                     l_ReportAPIUsage.ReportSubType = ""
                     l_ReportAPIUsage.ReportFormat = "Direct"
                     l_ReportAPIUsage.APIStatus = "S"
@@ -1351,7 +1351,7 @@ Public Class GSTFunctions3
             ' Usage is recorded and True returned even when neither PDF button was available; the
             ' path is then empty.
             System.Threading.Thread.Sleep(1500)
-            l_ReportAPIUsage.ReportID = 5020 'For instrumentation
+            l_ReportAPIUsage.ReportID = CONFIG_GST_AUTO_DOWNLOAD_GSTR9_PDF 'For instrumentation
             l_ReportAPIUsage.ReportSubType = ""
             l_ReportAPIUsage.ReportFormat = "Direct"
             l_ReportAPIUsage.APIStatus = "S"
