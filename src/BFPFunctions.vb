@@ -16,7 +16,6 @@ Public Class BFPFunctions1
     Public Function CheckTDSTCSLatestDllInfo(p_ICol As Object, ByRef p_OCol As Object) As Boolean
         Dim lStrWSURL, lStrLicKey, lStrErr, lStrJsonRes As String
         Dim lOCol As New Collection
-        Dim lObjHeader As WebHeaderCollection = Nothing
         Dim lReq As HttpWebRequest = Nothing
         Dim lResp As HttpWebResponse = Nothing
         lStrErr = "" : lStrJsonRes = ""
@@ -80,7 +79,6 @@ Public Class BFPFunctions1
             p_OCol = lOCol
             lOCol = Nothing
         End Try
-        CheckTDSTCSLatestDllInfo = CheckTDSTCSLatestDllInfo
     End Function
 
     Private Function GetDllVeronClientMachine() As String
@@ -95,7 +93,6 @@ Public Class BFPFunctions1
     End Function
 
     Public Function GetCaptchaforPANValidation(p_ICol As Object, ByRef p_OCol As Object) As Boolean
-        Dim lCookieContainer As New CookieContainer
         Dim lObjServBase, lObjPANReq As Object
         Dim lStrErr As String = ""
         GetCaptchaforPANValidation = False
@@ -193,7 +190,6 @@ Public Class BFPFunctions1
             p_OCol.Add(lStrErr)
             CreateLogFile("ValidatePAN Error: " & lStrErr)
         End Try
-        ValidatePAN = ValidatePAN
     End Function
 
     Private Function ValidatePANthruDLL(p_ICol As Object, ByRef p_OCol As Object) As Boolean
@@ -246,7 +242,6 @@ Public Class BFPFunctions1
             lObjPANReq = Nothing
             lObjPanRes = Nothing
         End Try
-        ValidatePANthruDLL = ValidatePANthruDLL
     End Function
 
     Private Function SavePANDetInGWS(p_ICol As Object, p_OCol As Object) As Boolean
@@ -260,18 +255,13 @@ Public Class BFPFunctions1
             Dim lReq As HttpWebRequest = Nothing
             GetAPIRequestHeaders4GWS(lReq, lStrLicKey, lStrGWSAPIUrl)
 
-            Dim QueryParam As WebHeaderCollection = lReq.Headers
-
             ' The values travel as request headers. WebHeaderCollection.Add throws on characters
             ' not allowed in a header, and the Catch below turns that into a False result.
-            QueryParam.Add("PAN", lStrPANinReq)
-            QueryParam.Add("Name", p_OCol(1))
-            QueryParam.Add("PANStatus", p_OCol(2))
-            QueryParam.Add("Status", p_OCol(3))
-            QueryParam.Add("Msg", p_OCol(4))
-
-            ' This only drops the local alias. The headers stay on lReq.
-            QueryParam = Nothing
+            lReq.Headers.Add("PAN", lStrPANinReq)
+            lReq.Headers.Add("Name", p_OCol(1))
+            lReq.Headers.Add("PANStatus", p_OCol(2))
+            lReq.Headers.Add("Status", p_OCol(3))
+            lReq.Headers.Add("Msg", p_OCol(4))
 
             ' GetResponse throws a WebException for non-2xx replies, so those arrive in the Catch
             ' below. The Else branch only sees other 2xx codes.

@@ -483,19 +483,15 @@ Public Class BusyLib
                 Directory.CreateDirectory(g_DriverDirectory)
             End If
 
-            Dim zipUrl As String
-
             GetAutomationAPIURLFromGWS(AutomationAPIURL, p_ICol(4), col, tmpErrMsg, p_Fullversion)
 
             Dim tempZipFile As String = Path.Combine(g_DriverDirectory, "chromedriver.zip")
 
-            zipUrl = AutomationAPIURL
-
             CreateLogFile("DriverDirectory = " & g_DriverDirectory & vbCrLf)
-            CreateLogFile("zipUrl = " & zipUrl & vbCrLf)
+            CreateLogFile("zipUrl = " & AutomationAPIURL & vbCrLf)
 
             Using webClient As New WebClient()
-                webClient.DownloadFile(zipUrl, tempZipFile)
+                webClient.DownloadFile(AutomationAPIURL, tempZipFile)
             End Using
 
             Dim extractFolder As String = Path.Combine(g_DriverDirectory, "chrome")
@@ -579,7 +575,7 @@ Public Class BusyLib
                 versionInfoProcess.WaitForExit()
                 versionInfoProcess.Dispose()
 
-                Dim parts As Array = output.Split(" "c)
+                Dim parts As String() = output.Split(" "c)
 
                 If parts.Length = 3 Then
                     driverFullVersion = parts(1).Trim()
@@ -675,20 +671,16 @@ Public Class BusyLib
 
             ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 
-            Dim zipUrl As String
-
             GetAutomationAPIURLFromGWS(AutomationAPIURL, p_ICOl(4), col, tmpErrMsg, p_Fullversion)
 
             Dim tempZipFile As String = Path.Combine(g_DriverDirectory, "edgedriver.zip")
 
-            zipUrl = AutomationAPIURL
-
             CreateLogFile("DriverDirectory = " & g_DriverDirectory & vbCrLf)
-            CreateLogFile("zipUrl = " & zipUrl & vbCrLf)
+            CreateLogFile("zipUrl = " & AutomationAPIURL & vbCrLf)
 
 
             Using webClient As New WebClient()
-                webClient.DownloadFile(zipUrl, tempZipFile)
+                webClient.DownloadFile(AutomationAPIURL, tempZipFile)
             End Using
 
             Dim extractFolder As String = Path.Combine(g_DriverDirectory, "edge")
@@ -738,11 +730,9 @@ Public Class BusyLib
 
             Dim d_Keys
             Dim d_Key
-            Dim d_Items
 
-            If TypeOf p_Cookiesdict Is Object Then
+            If p_Cookiesdict IsNot Nothing Then
                 d_Keys = p_Cookiesdict.Keys()
-                d_Items = p_Cookiesdict.Items()
 
                 For Each d_Key In d_Keys
                     Dim cookieName = d_Key.ToString()
@@ -762,7 +752,6 @@ Public Class BusyLib
                 End If
             End If
         Catch ex As Exception
-            Dim p_ErrMsg As String = ex.Message
             Return False
         End Try
 

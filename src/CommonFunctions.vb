@@ -96,8 +96,8 @@ Friend Module CommonFunctions
             If Response.StatusCode = HttpStatusCode.OK Then
                 Dim responsStream As Stream = Response.GetResponseStream()
                 Dim responseReader As StreamReader = New StreamReader(responsStream)
-                Dim s As String = responseReader.ReadToEnd().ToString()
-                Dim jb As JObject = JObject.Parse(s.ToString)
+                Dim s As String = responseReader.ReadToEnd()
+                Dim jb As JObject = JObject.Parse(s)
                 If CStr(jb("status")) = GWS_RESPONSE_STATUS_SUCCESS Then
                     p_AutomationAPIUrl = jb("data")("response")("url").ToString()
                     GetAutomationAPIURLFromGWS = True
@@ -132,8 +132,7 @@ Friend Module CommonFunctions
         Try
             AppDet = JObject.Parse(g_AppValidateDetJSONStr)
             UpdateReportAPIUsageSumCounter = False
-            Dim webSerURL As String = ""
-            webSerURL = ReadBWSURLFromFile()
+            Dim webSerURL As String = ReadBWSURLFromFile()
             If BlankStr(webSerURL) Then
                 UpdateReportAPIUsageSumCounter = False
                 p_udtDet.ErrMsg = "Not able to connect to server"
@@ -147,7 +146,7 @@ Friend Module CommonFunctions
             request.ContentType = "text/plain"
 
             'set headers
-            request.Headers("SC") = CStr(24)
+            request.Headers("SC") = "24"
             request.Headers("GSTIN") = AppDet("CompGSTIN")
             request.Headers("AppSerialNo") = AppDet("AppSerialNo")
             request.Headers("AppCompID") = AppDet("AppCompID")
@@ -186,7 +185,7 @@ Friend Module CommonFunctions
             End If
         Catch ex As Exception
             UpdateReportAPIUsageSumCounter = False
-            p_udtDet.ErrMsg = CStr(ex.Message)
+            p_udtDet.ErrMsg = ex.Message
         End Try
 
     End Function
@@ -209,7 +208,6 @@ Friend Module CommonFunctions
                 CloseTextStreamReader(tsC)
             End If
         Catch ex As Exception
-            Dim errMsg As String = ex.Message
             CheckIfBWSTrackingReq = False
         End Try
     End Function
@@ -237,9 +235,7 @@ Friend Module CommonFunctions
         Try
             p_TS.Close()
             p_TS.Dispose()
-            p_TS = Nothing
         Catch ex As Exception
-            Dim errMsg As String = ex.Message
         End Try
     End Sub
 
@@ -470,7 +466,7 @@ Friend Module CommonFunctions
         Try
             ' Set the path and DLL name
             Dim dllName As String = "WebServiceBase.ServiceBase"
-            Dim dllPath As String = Path.Combine(g_DriverDirectory)
+            Dim dllPath As String = g_DriverDirectory
 
             ' Check if the DLL and RegAsm.exe exist in the path
             If FileIO.FileSystem.FileExists(Path.Combine(dllPath, "WebServiceBase.dll")) And FileIO.FileSystem.FileExists(Path.Combine(dllPath, "RegAsm.exe")) Then

@@ -44,7 +44,6 @@ Public Class GSTFunctions1
 
             If p_Cookiesdict IsNot Nothing Then
                 Dim lo_Keys = p_Cookiesdict.Keys
-                Dim lo_Items = p_Cookiesdict.Items
                 For Each lctr_Cookiestrkey In lo_Keys
                     ' Cookies are tied to the portal URL's host so that GetCookieHeader later
                     ' returns them for that address.
@@ -112,7 +111,7 @@ Public Class GSTFunctions1
                 lctr_SrcStream = lctr_Resp.GetResponseStream
 
                 Dim lctr_Reader = New IO.StreamReader(lctr_SrcStream)
-                p_ResponseJsonstr = lctr_Reader.ReadToEnd.ToString()
+                p_ResponseJsonstr = lctr_Reader.ReadToEnd()
                 lb_Success = True
             End If
             lctr_SrcStream.Close()

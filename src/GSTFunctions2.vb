@@ -207,7 +207,7 @@ Public Class GSTFunctions2
     Public Function DownloadGSTNoticeOrderPDF(ByVal p_ICol As Object, ByRef p_OCol As Object) As Boolean
         Dim Success As Boolean = False
         Dim l_ErrMsg As String = "", l_FilePath As String = ""
-        Dim l_OCollection As New Collection, l_UsageData As UdtReportAPIUsage
+        Dim l_OCollection As Collection, l_UsageData As UdtReportAPIUsage
         ' The row dates are parsed with no time part and compared with "=", so this value must
         ' also have no time of day or no row will ever match.
         Dim l_DtOfIssue As Date = p_ICol(2)
@@ -426,17 +426,14 @@ Public Class GSTFunctions2
             CommonFunctions.CreateLogFile("Got Challan bank list URL from GWS" & vbCrLf)
             Dim l_Uri = New Uri(l_url)
 
-            ' TypeOf ... Is Object is true for any non-Nothing value, so cookies are copied only
-            ' when a dictionary is given.
-            If TypeOf p_Cookiesdict Is Object Then
+            ' Cookies are copied only when a dictionary is given.
+            If p_Cookiesdict IsNot Nothing Then
                 l_Cookies = p_Cookiesdict.Keys
-                With p_Cookiesdict.Items
-                    For Each l_KeyCookie In l_Cookies
-                        ' Each cookie is scoped to the API URL's host so that GetCookieHeader for
-                        ' that URL includes it.
-                        l_CookieContainer.Add(New System.Net.Cookie(l_KeyCookie.ToString, p_Cookiesdict.Item(l_KeyCookie).ToString) With {.Domain = l_Uri.Host})
-                    Next
-                End With
+                For Each l_KeyCookie In l_Cookies
+                    ' Each cookie is scoped to the API URL's host so that GetCookieHeader for
+                    ' that URL includes it.
+                    l_CookieContainer.Add(New System.Net.Cookie(l_KeyCookie.ToString, p_Cookiesdict.Item(l_KeyCookie).ToString) With {.Domain = l_Uri.Host})
+                Next
             End If
             CommonFunctions.CreateLogFile("Calling Challan bank list API" & vbCrLf)
 
@@ -486,7 +483,7 @@ Public Class GSTFunctions2
             If l_webresponse.StatusCode = HttpStatusCode.OK Then
                 l_Rstream = l_webresponse.GetResponseStream
                 l_reader = New IO.StreamReader(l_Rstream)
-                p_RespJsonstr = l_reader.ReadToEnd.ToString
+                p_RespJsonstr = l_reader.ReadToEnd
                 FetchBankList = True
                 l_reader.Close()
                 l_reader.Dispose()
@@ -526,13 +523,11 @@ Public Class GSTFunctions2
 
             ' The same rule applies as for the bank list: cookies are copied only when a
             ' dictionary is given, and each is scoped to the URL host.
-            If TypeOf p_Cookiesdict Is Object Then
+            If p_Cookiesdict IsNot Nothing Then
                 l_Cookies = p_Cookiesdict.Keys
-                With p_Cookiesdict.Items
-                    For Each l_KeyCookie In l_Cookies
-                        l_CookieContainer.Add(New System.Net.Cookie(l_KeyCookie.ToString, p_Cookiesdict.Item(l_KeyCookie).ToString) With {.Domain = l_Uri.Host})
-                    Next
-                End With
+                For Each l_KeyCookie In l_Cookies
+                    l_CookieContainer.Add(New System.Net.Cookie(l_KeyCookie.ToString, p_Cookiesdict.Item(l_KeyCookie).ToString) With {.Domain = l_Uri.Host})
+                Next
             End If
             CommonFunctions.CreateLogFile("Calling Challan Remit bank list API" & vbCrLf)
 
@@ -574,7 +569,7 @@ Public Class GSTFunctions2
             If l_webresponse.StatusCode = HttpStatusCode.OK Then
                 l_Rstream = l_webresponse.GetResponseStream
                 l_reader = New IO.StreamReader(l_Rstream)
-                p_RespJsonstr = l_reader.ReadToEnd.ToString
+                p_RespJsonstr = l_reader.ReadToEnd
                 FetchRemitBankList = True
                 l_reader.Close()
                 l_reader.Dispose()
@@ -614,13 +609,11 @@ Public Class GSTFunctions2
             CommonFunctions.CreateLogFile("Got Create Challan URL from GWS" & vbCrLf)
             Dim l_Uri = New Uri(l_url)
 
-            If TypeOf p_Cookiesdict Is Object Then
+            If p_Cookiesdict IsNot Nothing Then
                 l_Cookies = p_Cookiesdict.Keys
-                With p_Cookiesdict.Items
-                    For Each l_KeyCookie In l_Cookies
-                        l_CookieContainer.Add(New System.Net.Cookie(l_KeyCookie.ToString, p_Cookiesdict.Item(l_KeyCookie).ToString) With {.Domain = l_Uri.Host})
-                    Next
-                End With
+                For Each l_KeyCookie In l_Cookies
+                    l_CookieContainer.Add(New System.Net.Cookie(l_KeyCookie.ToString, p_Cookiesdict.Item(l_KeyCookie).ToString) With {.Domain = l_Uri.Host})
+                Next
             End If
             CommonFunctions.CreateLogFile("Calling Create Challan API" & vbCrLf)
 
@@ -676,7 +669,7 @@ Public Class GSTFunctions2
             If l_webresponse.StatusCode = HttpStatusCode.OK Then
                 l_Rstream = l_webresponse.GetResponseStream
                 l_reader = New IO.StreamReader(l_Rstream)
-                p_RespJsonstr = l_reader.ReadToEnd.ToString
+                p_RespJsonstr = l_reader.ReadToEnd
                 CreateChallanOnGstPortal = True
                 l_reader.Close()
                 l_reader.Dispose()
@@ -735,9 +728,6 @@ Public Class GSTFunctions2
     Private Function NavigateToChlnHistoryPage(ByRef p_ErrMsg As String) As Boolean
         p_ErrMsg = ""
         Try
-            Dim wait As New WebDriverWait(GlobalConst.g_driver, TimeSpan.FromSeconds(10))
-            Dim js As IJavaScriptExecutor = CType(GlobalConst.g_driver, IJavaScriptExecutor)
-
             CommonFunctions.CreateLogFile("Navigating to Services → Payments → Create Challan..." & vbCrLf)
 
             ' Click Services

@@ -331,7 +331,6 @@ Public Class GSTFunctions3
             Return False
         Finally
             l_OCol.Add(l_pdfFilePath)
-            p_OCol = l_OCol
             l_OCol.Add(l_ErrMsg)
             p_OCol = l_OCol
         End Try
@@ -660,7 +659,7 @@ Public Class GSTFunctions3
 
                 If eleClosebtn IsNot Nothing Then
                     System.Threading.Thread.Sleep(1000)
-                    CType(g_driver, IJavaScriptExecutor).ExecuteScript("arguments[0].click();", eleClosebtn)
+                    l_js.ExecuteScript("arguments[0].click();", eleClosebtn)
                     Call CreateLogFile("closed popup" & vbCrLf)
 
                 ElseIf g_driver.FindElements(By.XPath("//span[contains(text(), 'Do you want to file Nil return?')]")).Count > 0 Then
@@ -759,9 +758,8 @@ Public Class GSTFunctions3
                 Dim l_uri As New Uri(l_AppURL)
                 ' p_Cookiesdict is read late-bound through Keys and Item, so any dictionary object
                 ' exposing those members works. Each cookie is scoped to the API host.
-                If TypeOf p_Cookiesdict Is Object Then
+                If p_Cookiesdict IsNot Nothing Then
                     Dim keys = p_Cookiesdict.Keys
-                    Dim values = p_Cookiesdict.Items
                     For Each key In keys
                         l_Cookies.Add(New System.Net.Cookie(key.ToString(), p_Cookiesdict.Item(key).ToString()) With {.Domain = l_uri.Host})
                     Next
@@ -1024,7 +1022,6 @@ Public Class GSTFunctions3
         Dim l_OCol As Collection
         Dim l_ReportAPIUsage As New UdtReportAPIUsage
         Dim l_ErrCode As String = ""
-        Dim Retval As Boolean = False
         Dim l_statusCode As Integer
         Dim l_GSTIN, l_FinYr As String
 
@@ -1048,9 +1045,8 @@ Public Class GSTFunctions3
 
                 Call CreateLogFile("Got  URL from GWS" & vbCrLf)
                 Dim l_uri As New Uri(l_AppURL)
-                If TypeOf p_Cookiesdict Is Object Then
+                If p_Cookiesdict IsNot Nothing Then
                     Dim keys = p_Cookiesdict.Keys
-                    Dim values = p_Cookiesdict.Items
                     For Each key In keys
                         l_Cookies.Add(New System.Net.Cookie(key.ToString(), p_Cookiesdict.Item(key).ToString()) With {.Domain = l_uri.Host})
                     Next
@@ -1120,7 +1116,7 @@ Public Class GSTFunctions3
                 Call CreateLogFile("response status ok for GST Filing API" & vbCrLf)
                 responseStream = responseObject.GetResponseStream
                 ioStreamOutString = New IO.StreamReader(responseStream)
-                p_RespJsonstr = ioStreamOutString.ReadToEnd.ToString
+                p_RespJsonstr = ioStreamOutString.ReadToEnd
                 CallGSTFilingAPI = True
                 ioStreamOutString.Close()
                 ioStreamOutString.Dispose()
@@ -1163,7 +1159,7 @@ Public Class GSTFunctions3
             Call CreateLogFile("Navigated to Returns section" & vbCrLf)
             g_driver.FindElement(By.LinkText("Opt-in for Quarterly Return")).Click()
             System.Threading.Thread.Sleep(2000)
-            g_driver.FindElement(By.XPath(("//button[@data-ng-click='profileTable(fin.finYr)']"))).Click()
+            g_driver.FindElement(By.XPath("//button[@data-ng-click='profileTable(fin.finYr)']")).Click()
             Call CreateLogFile("clicked search button" & vbCrLf)
             System.Threading.Thread.Sleep(1000)
             Dim allTierRows As ReadOnlyCollection(Of IWebElement) = g_driver.FindElements(By.CssSelector("tr[ng-repeat-start='obj in quarterDetails']"))
@@ -1287,7 +1283,6 @@ Public Class GSTFunctions3
 
             'Wait for possible "Annual Return" clickable element
             Dim annualReturnWait As New WebDriverWait(g_driver, TimeSpan.FromSeconds(10))
-            Dim js As IJavaScriptExecutor = g_driver
             Dim annualReturnBtn As IWebElement = Nothing
             ' Polls up to 20 times at 500 ms, about 10 seconds. If the tile is not found, the
             ' method goes on, and the radio lookups below throw into the Catch.
@@ -1300,7 +1295,7 @@ Public Class GSTFunctions3
                 System.Threading.Thread.Sleep(500) ' wait and retry
             Next
             If annualReturnBtn IsNot Nothing Then
-                js.ExecuteScript("arguments[0].scrollIntoView(true); arguments[0].click();", annualReturnBtn)
+                l_js.ExecuteScript("arguments[0].scrollIntoView(true); arguments[0].click();", annualReturnBtn)
                 System.Threading.Thread.Sleep(1500)
                 Call CreateLogFile("Clicked on 'Annual Return' successfully." & vbCrLf)
             Else
