@@ -11,11 +11,11 @@ Imports Newtonsoft.Json.Linq
 
 Public Class GSTFunctions2
     Public Function FetchGSTNoticeOrderData(ByVal p_Cookiesdict As Object, ByVal p_ICol As Object, ByRef p_OCol As Object) As Boolean
-        Dim l_RespJosnstr As String = "", l_ErrMsg As String = ""
-        Dim l_cookies As Collection, l_filterParams As Collection
+        Dim l_RespJsonstr As String = "", l_ErrMsg As String = ""
+        Dim l_OCol As Collection, l_filterParams As Collection
         Dim Success As Boolean = False
 
-        CommonFunctions.FlushCol(l_cookies)
+        CommonFunctions.FlushCol(l_OCol)
         CommonFunctions.FlushCol(l_filterParams)
 
         CommonFunctions.CreateLogFile("Calling GST Notice/Order API" & vbCrLf)
@@ -25,9 +25,9 @@ Public Class GSTFunctions2
             l_ErrMsg = "User not logged in or session timed out."
             ' The output layout is the same on every path: item 1 is the response text and item 2
             ' is the error message.
-            l_cookies.Add("")
-            l_cookies.Add(l_ErrMsg)
-            p_OCol = l_cookies
+            l_OCol.Add("")
+            l_OCol.Add(l_ErrMsg)
+            p_OCol = l_OCol
             CommonFunctions.CreateLogFile("Missing session cookies. Please ensure the user is logged in." & vbCrLf)
             Return False
         End If
@@ -47,10 +47,10 @@ Public Class GSTFunctions2
 
         If Not CommonFunctions.BlankStr(l_APIURL) Then
 
-            Dim maxAttempt As Integer = 0
+            Dim attempt As Integer = 0
 
-            Do While maxAttempt < 3 AndAlso Not Success
-                maxAttempt += 1
+            Do While attempt < 3 AndAlso Not Success
+                attempt += 1
 
                 Try
                     ' Navigate browser to the API origin if not already on it.
@@ -82,40 +82,40 @@ Public Class GSTFunctions2
                     js.ExecuteScript(l_FetchScript)
 
                     ' Poll until fetch completes (max 10 seconds)
-                    Dim l_PollCount As Integer = 0
-                    ' l_PollCount counts milliseconds in 500 ms steps, so there are at most 20
+                    Dim l_WaitedMs As Integer = 0
+                    ' l_WaitedMs grows in 500 ms steps, so there are at most 20
                     ' checks, about 10 s plus script round trips. If the loop runs out,
                     ' _fetchResult is still null and the attempt is treated as a timeout below.
-                    While l_PollCount < 10000
+                    While l_WaitedMs < 10000
                         Dim l_ChkObj = js.ExecuteScript("return window._fetchDone;")
                         If l_ChkObj IsNot Nothing AndAlso CBool(l_ChkObj) Then Exit While
                         Thread.Sleep(500)
-                        l_PollCount += 500
+                        l_WaitedMs += 500
                     End While
 
-                    CommonFunctions.CreateLogFile("Polling done. Waited: " & l_PollCount & "ms. Browser URL: " & GlobalConst.g_driver.Url & vbCrLf)
+                    CommonFunctions.CreateLogFile("Polling done. Waited: " & l_WaitedMs & "ms. Browser URL: " & GlobalConst.g_driver.Url & vbCrLf)
 
                     Dim l_ResultObj = js.ExecuteScript("return window._fetchResult;")
                     CommonFunctions.CreateLogFile("_fetchResult is Nothing: " & (l_ResultObj Is Nothing).ToString() & vbCrLf)
                     If l_ResultObj IsNot Nothing Then
-                        l_RespJosnstr = l_ResultObj.ToString()
+                        l_RespJsonstr = l_ResultObj.ToString()
                     End If
 
-                    CommonFunctions.CreateLogFile("Fetch response (Attempt " & maxAttempt & "): " & If(l_RespJosnstr.Length > 200, l_RespJosnstr.Substring(0, 200) & "...", l_RespJosnstr) & vbCrLf)
+                    CommonFunctions.CreateLogFile("Fetch response (Attempt " & attempt & "): " & If(l_RespJsonstr.Length > 200, l_RespJsonstr.Substring(0, 200) & "...", l_RespJsonstr) & vbCrLf)
 
                     ' An empty result means the poll ran out. A FETCH_ERROR result means the fetch
-                    ' was rejected. Both wait 1 s and retry while maxAttempt is below 3.
-                    If String.IsNullOrEmpty(l_RespJosnstr) OrElse l_RespJosnstr.StartsWith("FETCH_ERROR:") Then
-                        l_ErrMsg = If(String.IsNullOrEmpty(l_RespJosnstr), "Fetch timed out", l_RespJosnstr)
+                    ' was rejected. Both wait 1 s and retry while attempt is below 3.
+                    If String.IsNullOrEmpty(l_RespJsonstr) OrElse l_RespJsonstr.StartsWith("FETCH_ERROR:") Then
+                        l_ErrMsg = If(String.IsNullOrEmpty(l_RespJsonstr), "Fetch timed out", l_RespJsonstr)
                         CommonFunctions.CreateLogFile("Fetch error: " & l_ErrMsg & vbCrLf)
-                        l_RespJosnstr = ""
+                        l_RespJsonstr = ""
                         Thread.Sleep(1000)
                         Continue Do
                     End If
 
                     ' Validate JSON structure and filter by type and date range
                     Try
-                        Dim l_JsonData As JToken = JToken.Parse(l_RespJosnstr)
+                        Dim l_JsonData As JToken = JToken.Parse(l_RespJsonstr)
 
                         CommonFunctions.CreateLogFile("JSON validated successfully." & vbCrLf)
 
@@ -175,9 +175,9 @@ Public Class GSTFunctions2
                             ' No matching items still counts as success, with an empty response
                             ' string.
                             If l_FilteredArray.Count = 0 Then
-                                l_RespJosnstr = ""
+                                l_RespJsonstr = ""
                             Else
-                                l_RespJosnstr = l_FilteredArray.ToString(Formatting.None)
+                                l_RespJsonstr = l_FilteredArray.ToString(Formatting.None)
                             End If
                         End If
 
@@ -185,12 +185,12 @@ Public Class GSTFunctions2
                     Catch ex As Exception
                         l_ErrMsg = "Unexpected response format. Kindly try again after some time."
                         CommonFunctions.CreateLogFile("Received invalid JSON: " & ex.Message & vbCrLf)
-                        l_RespJosnstr = ""
+                        l_RespJsonstr = ""
                         Exit Do  ' Exit loop on validation error
                     End Try
                 Catch Ex As Exception
                     l_ErrMsg = Ex.Message
-                    CommonFunctions.CreateLogFile("Exception Occurred (Attempt " & maxAttempt & "): " & l_ErrMsg & vbCrLf)
+                    CommonFunctions.CreateLogFile("Exception Occurred (Attempt " & attempt & "): " & l_ErrMsg & vbCrLf)
                     Thread.Sleep(1000)
                 End Try
             Loop
@@ -198,9 +198,9 @@ Public Class GSTFunctions2
 
         ' l_ErrMsg is not cleared when a later attempt succeeds, so a message from an earlier
         ' failed attempt can come back alongside True.
-        l_cookies.Add(l_RespJosnstr)
-        l_cookies.Add(l_ErrMsg)
-        p_OCol = l_cookies
+        l_OCol.Add(l_RespJsonstr)
+        l_OCol.Add(l_ErrMsg)
+        p_OCol = l_OCol
         Return Success
     End Function
 
@@ -408,7 +408,7 @@ Public Class GSTFunctions2
     End Function
     Public Function GetBankList4Challan(ByVal p_Cookiesdict As Object, ByVal p_ICol As Object, ByRef p_OCol As Object) As Boolean
         Dim l_CookieContainer As New CookieContainer(), l_url As String = "", l_Cookies As Object
-        Dim l_RespJosnstr As String = "", l_ErrMsg As String = ""
+        Dim l_RespJsonstr As String = "", l_ErrMsg As String = ""
         Dim l_KeyCookie As Object
         Dim l_APIReportUsage As New UdtReportAPIUsage
         Dim l_InputCol As Collection
@@ -437,7 +437,7 @@ Public Class GSTFunctions2
             End If
             CommonFunctions.CreateLogFile("Calling Challan bank list API" & vbCrLf)
 
-            If FetchBankList(l_CookieContainer, l_url, l_RespJosnstr, l_ErrMsg) Then
+            If FetchBankList(l_CookieContainer, l_url, l_RespJsonstr, l_ErrMsg) Then
                 GetBankList4Challan = True
                 l_APIReportUsage.ReportID = CONFIG_GST_AUTO_CHALLAN_BANK_LIST
                 l_APIReportUsage.ReportSubType = ""
@@ -451,7 +451,7 @@ Public Class GSTFunctions2
 
         ' p_OCol must already hold a collection, because this method appends the response and
         ' message rather than assigning a new one.
-        p_OCol.Add(l_RespJosnstr)
+        p_OCol.Add(l_RespJsonstr)
         p_OCol.Add(l_ErrMsg)
     End Function
 
@@ -503,7 +503,7 @@ Public Class GSTFunctions2
 
     Public Function GetRemitBankList4Challan(ByVal p_Cookiesdict As Object, ByVal p_ICol As Object, ByRef p_OCol As Object) As Boolean
         Dim l_CookieContainer As New CookieContainer(), l_url As String = "", l_Cookies As Object
-        Dim l_RespJosnstr As String = "", l_ErrMsg As String = ""
+        Dim l_RespJsonstr As String = "", l_ErrMsg As String = ""
         Dim l_KeyCookie As Object
         Dim l_APIReportUsage As New UdtReportAPIUsage
         Dim l_InputCol As Collection
@@ -531,7 +531,7 @@ Public Class GSTFunctions2
             End If
             CommonFunctions.CreateLogFile("Calling Challan Remit bank list API" & vbCrLf)
 
-            If FetchRemitBankList(l_CookieContainer, l_url, l_RespJosnstr, l_ErrMsg) Then
+            If FetchRemitBankList(l_CookieContainer, l_url, l_RespJsonstr, l_ErrMsg) Then
                 GetRemitBankList4Challan = True
                 l_APIReportUsage.ReportID = CONFIG_GST_AUTO_CHALLAN_REMITBANK_LIST
                 l_APIReportUsage.ReportSubType = ""
@@ -544,7 +544,7 @@ Public Class GSTFunctions2
         End If
 
         ' The caller's p_OCol is appended to, so it must already exist.
-        p_OCol.Add(l_RespJosnstr)
+        p_OCol.Add(l_RespJsonstr)
         p_OCol.Add(l_ErrMsg)
     End Function
 
@@ -588,7 +588,7 @@ Public Class GSTFunctions2
 
     Public Function CreateChallan(ByVal p_Cookiesdict As Object, ByVal p_ICol As Object, ByRef p_OCol As Object) As Boolean
         Dim l_CookieContainer As New CookieContainer(), l_url As String = "", l_Cookies As Object
-        Dim l_RespJosnstr As String = "", l_ErrMsg As String = ""
+        Dim l_RespJsonstr As String = "", l_ErrMsg As String = ""
         Dim l_KeyCookie As Object
         Dim l_APIReportUsage As New UdtReportAPIUsage
         Dim l_InputCol As Collection
@@ -617,7 +617,7 @@ Public Class GSTFunctions2
             End If
             CommonFunctions.CreateLogFile("Calling Create Challan API" & vbCrLf)
 
-            If CreateChallanOnGstPortal(l_CookieContainer, l_url, l_InputCol, l_RespJosnstr, l_ErrMsg) Then
+            If CreateChallanOnGstPortal(l_CookieContainer, l_url, l_InputCol, l_RespJsonstr, l_ErrMsg) Then
                 CreateChallan = True
                 l_APIReportUsage.ReportID = CONFIG_GST_AUTO_CREATE_CHALLAN
                 l_APIReportUsage.ReportSubType = ""
@@ -630,7 +630,7 @@ Public Class GSTFunctions2
         End If
 
         ' The caller's p_OCol is appended to: item 1 is the response and item 2 is the message.
-        p_OCol.Add(l_RespJosnstr)
+        p_OCol.Add(l_RespJsonstr)
         p_OCol.Add(l_ErrMsg)
     End Function
 
