@@ -108,7 +108,7 @@ Public Class GSTFunctions3
         Dim l_ErrCode As String = ""
         Dim l_ReportAPIUsage As UdtReportAPIUsage
         Dim l_js As IJavaScriptExecutor = g_driver
-        Dim l_MonthName As String = ""
+        Dim l_QuarterName As String = ""
         Dim l_Month As String = ""
 
         Call FlushCol(l_OCol)
@@ -148,11 +148,11 @@ Public Class GSTFunctions3
                                                                                                               End If
                                                                                                               Return Nothing
                                                                                                           End Function)
-            Dim FYName As New SelectElement(finSelectEle)
+            Dim finYearSelect As New SelectElement(finSelectEle)
             ' For 2023 this selects "2023-24". The text must match a fin option exactly, or
             ' SelectByText throws.
             Dim FinYear As String = GetFinancialYear(p_ICol(3), l_Month)
-            FYName.SelectByText(FinYear)
+            finYearSelect.SelectByText(FinYear)
             System.Threading.Thread.Sleep(2000)
             Call CreateLogFile("Selected Financial Year in Returns section" & vbCrLf)
 
@@ -161,13 +161,13 @@ Public Class GSTFunctions3
                 ' Quarters follow the April-to-March financial year, so January to March form
                 ' Quarter 4. An unknown name throws before anything is selected.
                 Case "april", "may", "june"
-                    l_MonthName = "Quarter 1 (Apr - Jun)"
+                    l_QuarterName = "Quarter 1 (Apr - Jun)"
                 Case "july", "august", "september"
-                    l_MonthName = "Quarter 2 (Jul - Sep)"
+                    l_QuarterName = "Quarter 2 (Jul - Sep)"
                 Case "october", "november", "december"
-                    l_MonthName = "Quarter 3 (Oct - Dec)"
+                    l_QuarterName = "Quarter 3 (Oct - Dec)"
                 Case "january", "february", "march"
-                    l_MonthName = "Quarter 4 (Jan - Mar)"
+                    l_QuarterName = "Quarter 4 (Jan - Mar)"
                 Case Else
                     Throw New Exception("Invalid month: No month selected ")
             End Select
@@ -177,18 +177,18 @@ Public Class GSTFunctions3
             Dim quarterDropdowns As ReadOnlyCollection(Of IWebElement) = g_driver.FindElements(By.Name("quarter"))
             If quarterDropdowns.Count > 0 Then
                 Dim quarterDropdownEle As IWebElement = quarterDropdowns(0)
-                Dim quartername As New SelectElement(quarterDropdownEle)
-                quartername.SelectByText(l_MonthName)
+                Dim quarterSelect As New SelectElement(quarterDropdownEle)
+                quarterSelect.SelectByText(l_QuarterName)
                 System.Threading.Thread.Sleep(3000)
-                Call CreateLogFile("Quarter dropdown selected: " & l_MonthName & vbCrLf)
+                Call CreateLogFile("Quarter dropdown selected: " & l_QuarterName & vbCrLf)
             Else
                 Call CreateLogFile("Quarter dropdown not found.proceeding to month" & vbCrLf)
             End If
             ''------------------------quaterly filing handling ends here-------------------------------------
 
             Dim monthEle As IWebElement = g_driver.FindElement(By.Name("mon"))
-            Dim sele As New SelectElement(monthEle)
-            sele.SelectByText(l_Month)
+            Dim monthSelect As New SelectElement(monthEle)
+            monthSelect.SelectByText(l_Month)
             System.Threading.Thread.Sleep(2000)
 
 
@@ -387,7 +387,7 @@ Public Class GSTFunctions3
         Dim l_OCol As Collection
         Dim l_ErrMsg As String
         Dim l_js As IJavaScriptExecutor = g_driver
-        Dim l_MonthName As String = ""
+        Dim l_QuarterName As String = ""
         Dim l_Month As String = ""
 
         Call FlushCol(l_OCol)
@@ -412,33 +412,33 @@ Public Class GSTFunctions3
             Call CreateLogFile("Navigated to returns dashboard" & vbCrLf)
             System.Threading.Thread.Sleep(1000)
             Dim FinYear As String = GetFinancialYear(p_ICol(3), l_Month)
-            Dim FYName = New SelectElement(g_driver.FindElement(By.Name("fin")))
-            FYName.SelectByText(FinYear)
+            Dim finYearSelect = New SelectElement(g_driver.FindElement(By.Name("fin")))
+            finYearSelect.SelectByText(FinYear)
             System.Threading.Thread.Sleep(2000)
             Call CreateLogFile("Navigated to Returns section" & vbCrLf)
 
             Select Case l_Month.ToLower()
                 Case "april", "may", "june"
-                    l_MonthName = "Quarter 1 (Apr - Jun)"
+                    l_QuarterName = "Quarter 1 (Apr - Jun)"
                 Case "july", "august", "september"
-                    l_MonthName = "Quarter 2 (Jul - Sep)"
+                    l_QuarterName = "Quarter 2 (Jul - Sep)"
                 Case "october", "november", "december"
-                    l_MonthName = "Quarter 3 (Oct - Dec)"
+                    l_QuarterName = "Quarter 3 (Oct - Dec)"
                 Case "january", "february", "march"
-                    l_MonthName = "Quarter 4 (Jan - Mar)"
+                    l_QuarterName = "Quarter 4 (Jan - Mar)"
                 Case Else
                     Throw New Exception("Invalid month: No month selected ")
             End Select
 
             ' Unlike DownloadGSTR1PDF, this method requires the quarter dropdown; FindElement
             ' throws when it is absent.
-            Dim quartername As New SelectElement(g_driver.FindElement(By.Name("quarter")))
-            quartername.SelectByText(l_MonthName)
+            Dim quarterSelect As New SelectElement(g_driver.FindElement(By.Name("quarter")))
+            quarterSelect.SelectByText(l_QuarterName)
             System.Threading.Thread.Sleep(2000)
 
             Dim monthEle As IWebElement = g_driver.FindElement(By.Name("mon"))
-            Dim sele As New SelectElement(monthEle)
-            sele.SelectByText(l_Month)
+            Dim monthSelect As New SelectElement(monthEle)
+            monthSelect.SelectByText(l_Month)
             System.Threading.Thread.Sleep(2000)
 
             Dim searchBtn As IWebElement = g_driver.FindElement(By.ClassName("srchbtn"))
@@ -524,7 +524,7 @@ Public Class GSTFunctions3
         Dim l_ErrCode As String = ""
         Dim l_ReportAPIUsage As UdtReportAPIUsage
         Dim l_js As IJavaScriptExecutor = g_driver
-        Dim l_MonthName As String = ""
+        Dim l_QuarterName As String = ""
         Dim l_Month As String = ""
 
         Call FlushCol(l_OCol)
@@ -558,22 +558,22 @@ Public Class GSTFunctions3
                                                                                                               Return Nothing
                                                                                                           End Function)
 
-            Dim FYName As New SelectElement(finSelectEle)
+            Dim finYearSelect As New SelectElement(finSelectEle)
             Dim FinYear As String = GetFinancialYear(p_ICol(3), l_Month)
-            FYName.SelectByText(FinYear)
+            finYearSelect.SelectByText(FinYear)
             System.Threading.Thread.Sleep(2000)
             Call CreateLogFile("Selected Financial Year in Returns section" & vbCrLf)
 
             ''---below code handles if the user wants quarterly filing-
             Select Case l_Month.ToLower()
                 Case "april", "may", "june"
-                    l_MonthName = "Quarter 1 (Apr - Jun)"
+                    l_QuarterName = "Quarter 1 (Apr - Jun)"
                 Case "july", "august", "september"
-                    l_MonthName = "Quarter 2 (Jul - Sep)"
+                    l_QuarterName = "Quarter 2 (Jul - Sep)"
                 Case "october", "november", "december"
-                    l_MonthName = "Quarter 3 (Oct - Dec)"
+                    l_QuarterName = "Quarter 3 (Oct - Dec)"
                 Case "january", "february", "march"
-                    l_MonthName = "Quarter 4 (Jan - Mar)"
+                    l_QuarterName = "Quarter 4 (Jan - Mar)"
                 Case Else
                     Throw New Exception("Invalid month: No month selected ")
             End Select
@@ -582,18 +582,18 @@ Public Class GSTFunctions3
             Dim quarterDropdowns As ReadOnlyCollection(Of IWebElement) = g_driver.FindElements(By.Name("quarter"))
             If quarterDropdowns.Count > 0 Then
                 Dim quarterDropdownEle As IWebElement = quarterDropdowns(0)
-                Dim quartername As New SelectElement(quarterDropdownEle)
-                quartername.SelectByText(l_MonthName)
+                Dim quarterSelect As New SelectElement(quarterDropdownEle)
+                quarterSelect.SelectByText(l_QuarterName)
                 System.Threading.Thread.Sleep(3000)
-                Call CreateLogFile("Quarter dropdown selected: " & l_MonthName & vbCrLf)
+                Call CreateLogFile("Quarter dropdown selected: " & l_QuarterName & vbCrLf)
             Else
                 Call CreateLogFile("Quarter dropdown not found.proceeding to month" & vbCrLf)
             End If
             ''------------------------quaterly filing handling ends here-------------------------------------
 
             Dim monthEle As IWebElement = g_driver.FindElement(By.Name("mon"))
-            Dim sele As New SelectElement(monthEle)
-            sele.SelectByText(l_Month)
+            Dim monthSelect As New SelectElement(monthEle)
+            monthSelect.SelectByText(l_Month)
             System.Threading.Thread.Sleep(2000)
 
             Dim searchBtn As IWebElement = g_driver.FindElement(By.ClassName("srchbtn"))
@@ -603,7 +603,7 @@ Public Class GSTFunctions3
             ' Returning Nothing keeps the wait polling. Only a tile whose paragraph reads GSTR-3B
             ' (trimmed, case-insensitive) ends it, and the tile's nearest enclosing anchor is
             ' returned.
-            Dim eleHdBox As IWebElement = New WebDriverWait(g_driver, TimeSpan.FromSeconds(15)).Until(Function(d)
+            Dim eleGSTR3BBox As IWebElement = New WebDriverWait(g_driver, TimeSpan.FromSeconds(15)).Until(Function(d)
                                                                                                           Dim hdDivs = d.FindElements(By.ClassName("hd"))
                                                                                                           For Each hdDiv In hdDivs
                                                                                                               Dim pElements = hdDiv.FindElements(By.TagName("p"))
@@ -617,13 +617,13 @@ Public Class GSTFunctions3
                                                                                                           Return Nothing
                                                                                                       End Function)
 
-            If eleHdBox Is Nothing Then
+            If eleGSTR3BBox Is Nothing Then
                 Call CreateLogFile("GSTR-3B return not found on the page." & vbCrLf)
                 l_ErrMsg = "GSTR3B return not available for the given period!"
                 Return False
             End If
 
-            l_js.ExecuteScript("arguments[0].scrollIntoView(true);", eleHdBox)
+            l_js.ExecuteScript("arguments[0].scrollIntoView(true);", eleGSTR3BBox)
             System.Threading.Thread.Sleep(2000)
             Call CreateLogFile("scrolled to GSTR3B box" & vbCrLf)
 
@@ -651,7 +651,7 @@ Public Class GSTFunctions3
                 Call CreateLogFile("clicked download button" & vbCrLf)
                 'Offline button exists - fallback to Draft GSTR3B
             ElseIf eleListOffline.Count > 0 Then
-                l_js.ExecuteScript("arguments[0].click();", eleHdBox)
+                l_js.ExecuteScript("arguments[0].click();", eleGSTR3BBox)
                 Call CreateLogFile("clicked GSTR3B box" & vbCrLf)
                 System.Threading.Thread.Sleep(1000)
 
@@ -935,7 +935,7 @@ Public Class GSTFunctions3
             System.Threading.Thread.Sleep(2000)
 
             Dim eleDownloadBtn As ReadOnlyCollection(Of IWebElement) = g_driver.FindElements(By.XPath("//button[contains(text(),'DOWNLOAD GSTR-4')]"))
-            Dim eleUpload As ReadOnlyCollection(Of IWebElement)
+            Dim eleSummaryBtns As ReadOnlyCollection(Of IWebElement)
             ' When the DOWNLOAD GSTR-4 button is present but hidden or disabled, the method still
             ' goes on to the summary button below.
             If eleDownloadBtn.Count > 0 Then
@@ -967,12 +967,12 @@ Public Class GSTFunctions3
             End If
 
             System.Threading.Thread.Sleep(2000)
-            eleUpload = g_driver.FindElements(By.XPath("//button[contains(@data-ng-click,'downloadGstr4Xpdf')]"))
+            eleSummaryBtns = g_driver.FindElements(By.XPath("//button[contains(@data-ng-click,'downloadGstr4Xpdf')]"))
             ' Usage is recorded only when the summary PDF button is clicked.
-            If eleUpload.Count > 0 Then
-                Dim eleUploadBtn = eleUpload(0)
-                If eleUploadBtn.Displayed AndAlso eleUploadBtn.Enabled Then
-                    l_js.ExecuteScript("arguments[0].click();", eleUploadBtn)
+            If eleSummaryBtns.Count > 0 Then
+                Dim eleSummaryBtn = eleSummaryBtns(0)
+                If eleSummaryBtn.Displayed AndAlso eleSummaryBtn.Enabled Then
+                    l_js.ExecuteScript("arguments[0].click();", eleSummaryBtn)
                     Call CreateLogFile("Clicked 'Download GSTR-4 Summary (PDF)' button." & vbCrLf)
                     System.Threading.Thread.Sleep(2000)
                     l_pdfFilePath = GetLatestDownloadedFilePath()
@@ -1162,9 +1162,9 @@ Public Class GSTFunctions3
             g_driver.FindElement(By.XPath("//button[@data-ng-click='profileTable(fin.finYr)']")).Click()
             Call CreateLogFile("clicked search button" & vbCrLf)
             System.Threading.Thread.Sleep(1000)
-            Dim allTierRows As ReadOnlyCollection(Of IWebElement) = g_driver.FindElements(By.CssSelector("tr[ng-repeat-start='obj in quarterDetails']"))
+            Dim quarterRows As ReadOnlyCollection(Of IWebElement) = g_driver.FindElements(By.CssSelector("tr[ng-repeat-start='obj in quarterDetails']"))
 
-            For Each row As IWebElement In allTierRows
+            For Each row As IWebElement In quarterRows
                 ' The active row is the first whose class contains "green" as a substring; only
                 ' that row is changed.
                 If row.GetAttribute("class").Contains("green") Then
