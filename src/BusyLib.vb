@@ -162,10 +162,10 @@ Public Class BusyLib
 
                 Do While retryCount < maxRetries
                     CreateLogFile("Just before xPath condition" & vbCrLf)
-                    Dim element = g_driver.FindElements(By.XPath("//*[@id='username']"))
-                    CreateLogFile("element.count " & element.Count & vbCrLf)
+                    Dim elements = g_driver.FindElements(By.XPath("//*[@id='username']"))
+                    CreateLogFile("element.count " & elements.Count & vbCrLf)
 
-                    If element.Count > 0 AndAlso element(0).Displayed Then
+                    If elements.Count > 0 AndAlso elements(0).Displayed Then
                         g_driver.FindElement(By.Id("username")).SendKeys("a")
                         Exit Do
                     Else
@@ -745,9 +745,9 @@ Public Class BusyLib
             g_driver.Navigate().Refresh()
             Thread.Sleep(500)
 
-            Dim AppHeaderDetails As ReadOnlyCollection(Of IWebElement) = g_driver.FindElements(By.XPath("/html/body/div[1]/header/div[2]/div/div/ul/li[2]/a"))
-            If AppHeaderDetails.Count > 0 Then
-                If AppHeaderDetails(0).Displayed Then
+            Dim loginLinks As ReadOnlyCollection(Of IWebElement) = g_driver.FindElements(By.XPath("/html/body/div[1]/header/div[2]/div/div/ul/li[2]/a"))
+            If loginLinks.Count > 0 Then
+                If loginLinks(0).Displayed Then
                     Return False
                 End If
             End If

@@ -25,7 +25,7 @@ Module GlobalConst
     Public g_AppPathForExport As String = g_DriverDirectory
 
     Public Const GWS_RESPONSE_STATUS_SUCCESS As String = "success"
-    Public Const GWS_RESPONSE_STATUS_FALIURE As String = "failure"
+    Public Const GWS_RESPONSE_STATUS_FAILURE As String = "failure"
 
     ''' <summary>
     ''' Used as the ReportID when a successful GSTIN check is counted.
