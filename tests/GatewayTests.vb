@@ -2,8 +2,8 @@ Imports System.IO
 Imports Microsoft.Win32
 Imports Xunit
 
-' The jobs that meet the gateway (GWS) stand-in: the browser driver (J1), the helper DLL info (J21),
-' the licence refusal (J2, J22, J23) and, behind the licence, J23's PAN cache on the gateway.
+' The jobs that meet the gateway (GWS) stand-in: the browser driver, the helper DLL info, the
+' licence refusal and, behind the licence, the PAN validation's cache on the gateway.
 <Collection("StandIn")>
 Public Class GatewayTests
     Private Const REFUSED As String = "Licence refused by the gateway stand-in"

@@ -6,10 +6,10 @@ Public Class RulesTests
 
     <Fact>
     Public Sub UnknownReportIdReturnsFalse()
-        Dim lib1 As New GarroNia.BusyLib()
+        Dim busy As New GarroNia.BusyLib()
         Dim iCol As New Collection From {4999}
         Dim oCol As Object = Nothing
-        Assert.False(lib1.ProcessFunctions(Nothing, iCol, oCol))
+        Assert.False(busy.ProcessFunctions(Nothing, iCol, oCol))
     End Sub
 
     <Fact>
